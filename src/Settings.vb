@@ -16,6 +16,7 @@ Public Class Settings
     Public SignatureSources As New List(Of String)
 
     Public VirusTotalApiKey As String = ""
+    Public VirusTotalBaseUrl As String = "https://www.virustotal.com/api/v3/"
 
     ' ----- Comportamiento de detección -----
     Public AskOnDetection As Boolean = True

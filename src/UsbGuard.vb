@@ -170,12 +170,12 @@ Public Class UsbGuard
     ''' <summary>Configura las claves de registro que evitan que Windows ejecute
     ''' medios de almacenamiento de forma automática (barrera anti-autorun).
     ''' Objetivo HKLM (máquina) o HKCU (solo el usuario actual).</summary>
-    Public Shared Sub ApplyWindowsAutorunPolicy(disable As Boolean)
+    Public Shared Sub ApplyWindowsAutorunPolicy(apply As Boolean)
         ' HKLM is tried first. HKCU is written only when the HKLM attempt throws.
         For Each hive In {Registry.LocalMachine, Registry.CurrentUser}
             Try
                 Using k = hive.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Policies\Explorer")
-                    If disable Then
+                    If apply Then
                         k.SetValue("NoDriveTypeAutoRun", &HFF, RegistryValueKind.DWord)
                         k.SetValue("NoAutorun", 1, RegistryValueKind.DWord)
                     Else

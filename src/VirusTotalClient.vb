@@ -47,7 +47,11 @@ End Class
 ''' y apertura en el navegador.
 ''' </summary>
 Public NotInheritable Class VirusTotalClient
-    Private Const Base As String = "https://www.virustotal.com/api/v3/"
+    Private Shared ReadOnly Property Base As String
+        Get
+            Return Settings.Current.VirusTotalBaseUrl
+        End Get
+    End Property
     ' Límites: 32 MB para subida directa; hasta 650 MB con URL de subida grande.
     Private Const DirectLimit As Long = 32L * 1024 * 1024
     Private Const MaxLimit As Long = 650L * 1024 * 1024

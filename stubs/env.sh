@@ -1,0 +1,4 @@
+# Sourced by the README's commands and .ci/run: points Mono at the stand-ins of stubs/.
+root="$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)"
+export MONO_CONFIG="$root/stubs/bin/mono.config" MONO_IOMAP=all
+export PATH="$root/stubs/bin:$root/stubs:$PATH"
