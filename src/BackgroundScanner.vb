@@ -221,7 +221,7 @@ Public NotInheritable Class BackgroundScanner
                     Continue While
                 End If
 
-                Dim pesado = Not String.Equals(s.ScanProfile, "pesado", StringComparison.OrdinalIgnoreCase)
+                Dim pesado = Not String.Equals(s.ScanProfile, "intenso", StringComparison.OrdinalIgnoreCase)
 
                 Dim batchSize As Integer
                 Dim pauseBetween As Integer

@@ -250,8 +250,13 @@ Public Class MainForm
         End If
         If s.AutoUpdateProgram AndAlso (Date.Now - s.LastProgramUpdateCheck).TotalHours >= s.ProgramUpdateIntervalHours Then
             s.LastProgramUpdateCheck = Date.Now
-            s.Save()
             RunInBackground(Sub()
+                                ' Settings.Save is not safe from two threads at once, so this waits
+                                ' for the signature update to end.
+                                Do While _updatingSignatures
+                                    Threading.Thread.Sleep(1000)
+                                Loop
+                                s.Save()
                                 Dim info = SelfUpdater.CheckForUpdate()
                                 If info IsNot Nothing Then
                                     Logger.Write("Actualización del programa encontrada: " & info.Version.ToString())
