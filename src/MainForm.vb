@@ -44,7 +44,7 @@ Public Class MainForm
         _lstLog = New ListBox() With {.Size = New Size(680, 130), .IntegralHeight = False, .HorizontalScrollbar = True}
         _pageStatus.Controls.Add(_lstLog)
 
-        _pageScan = NewPage("Análisis", "Analiza las carpetas que elijas con la base de firmas y la heurística.")
+        _pageScan = NewPage("Análisis", "Analizá las carpetas que elijas con la base de firmas y la heurística.")
         _btnScan = Theme.MakeButton("Elegir carpeta y analizar")
         _btnCancelScan = Theme.MakeButton("Cancelar", False)
         _btnCancelScan.Enabled = False

@@ -60,6 +60,38 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub Main_window_updates_signatures_and_the_program_when_they_are_due()
+        Dim listed = WriteFile(_work, "listado.exe", "firma propia")
+        File.AppendAllText(SignatureDatabase.CustomFile, Sha256Of(listed) & vbLf)
+        File.Copy(Path.Combine(TestBin, "Ixdario_Setup.exe"), Path.Combine(StubRoot, "Ixdario_Setup.exe"))
+        File.WriteAllText(Path.Combine(StubRoot, "version.xml"), "<update><version>99.0.0.0</version></update>")
+        Dim record = Path.Combine(Path.GetTempPath(), "installer-args.txt")
+        If File.Exists(record) Then File.Delete(record)
+        With Settings.Current
+            .UpdateManifestUrl = StubUrl & "version.xml"
+            .UpdateExeUrl = StubUrl & "Ixdario_Setup.exe"
+            .LastProgramUpdateCheck = Date.Now
+        End With
+        Using w As New MainForm()
+            Dim handle = w.Handle
+            w.StartBackgroundTasks()
+            Assert.True(WaitFor(Function() SignatureDatabase.Count = 1, 20))
+            Assert.Equal("Firma propia", New Scanner().ScanFile(listed).ThreatName)
+            Assert.False(File.Exists(record))
+            w.DisposeTray()
+        End Using
+
+        Settings.Current.LastProgramUpdateCheck = Date.MinValue
+        Using w As New MainForm()
+            Dim handle = w.Handle
+            w.StartBackgroundTasks()
+            Assert.True(WaitFor(Function() File.Exists(record), 20))
+            w.DisposeTray()
+        End Using
+        Assert.Equal(Date.Now.Date, Settings.Load().LastProgramUpdateCheck.Date)
+    End Sub
+
+    <Fact>
     Public Sub Download_and_apply_checks_the_hash_and_starts_the_installer_silently()
         Dim setup = Path.Combine(StubRoot, "Ixdario_Setup.exe")
         File.Copy(Path.Combine(TestBin, "Ixdario_Setup.exe"), setup)
