@@ -32,15 +32,15 @@ Public Class MainForm
         _lblBackground = AddInfo(_pageStatus)
         _lblSignatures = AddInfo(_pageStatus)
         _lblService = AddInfo(_pageStatus)
-        _pageStatus.Controls.Add(New Label() With {.Text = "Carga del sistema", .Font = Theme.BoldFont, .AutoSize = True, .Margin = New Padding(0, 12, 0, 6)})
+        AddHeading(_pageStatus, "Carga del sistema")
         _meterCpu = AddMeter(_pageStatus, "CPU", _lblCpu)
         _meterCpu10 = AddMeter(_pageStatus, "CPU (10 minutos)", _lblCpu10)
         _meterMemory = AddMeter(_pageStatus, "Memoria del equipo", _lblMemory)
         _meterOwn = AddMeter(_pageStatus, "Memoria de Ixdario", _lblOwn)
-        _pageStatus.Controls.Add(New Label() With {.Text = "Detecciones recientes", .Font = Theme.BoldFont, .AutoSize = True, .Margin = New Padding(0, 12, 0, 6)})
+        AddHeading(_pageStatus, "Detecciones recientes")
         _lstDetections = New ListBox() With {.Size = New Size(680, 64), .IntegralHeight = False}
         _pageStatus.Controls.Add(_lstDetections)
-        _pageStatus.Controls.Add(New Label() With {.Text = "Registro de actividad", .Font = Theme.BoldFont, .AutoSize = True, .Margin = New Padding(0, 12, 0, 6)})
+        AddHeading(_pageStatus, "Registro de actividad")
         _lstLog = New ListBox() With {.Size = New Size(680, 130), .IntegralHeight = False, .HorizontalScrollbar = True}
         _pageStatus.Controls.Add(_lstLog)
 
@@ -84,7 +84,7 @@ Public Class MainForm
         _pageUpdate.Controls.Add(_btnCheckProgram)
         _lblProgramStatus = AddInfo(_pageUpdate)
         _lblProgramStatus.Text = "Versión instalada: " & SelfUpdater.CurrentVersion.ToString()
-        _pageUpdate.Controls.Add(New Label() With {.Text = "VirusTotal", .Font = Theme.BoldFont, .AutoSize = True, .Margin = New Padding(0, 16, 0, 6)})
+        AddHeading(_pageUpdate, "VirusTotal")
         _txtVtKey = New TextBox() With {.Width = 420, .Text = Settings.Current.VirusTotalApiKey, .UseSystemPasswordChar = True}
         Dim btnSaveKey = Theme.MakeButton("Guardar API key", False)
         AddHandler btnSaveKey.Click, Sub()
@@ -287,6 +287,10 @@ Public Class MainForm
         Return p
     End Function
 
+    Private Shared Sub AddHeading(page As FlowLayoutPanel, text As String)
+        page.Controls.Add(New Label() With {.Text = text, .Font = Theme.BoldFont, .AutoSize = True, .Margin = New Padding(0, 12, 0, 6)})
+    End Sub
+
     Private Shared Function AddInfo(page As FlowLayoutPanel, Optional font As Font = Nothing) As Label
         Dim l As New Label() With {.AutoSize = True, .MaximumSize = New Size(700, 0), .ForeColor = Theme.TextDark,
                                    .Font = If(font, Theme.NormalFont), .Margin = New Padding(0, 0, 0, 8)}
@@ -335,11 +339,11 @@ Public Class MainForm
 
     Private Sub RefreshMeters()
         Dim cpu = SystemMonitor.CpuPercent, cpu10 = SystemMonitor.Cpu10MinAverage
-        Dim total = SystemMonitor.TotalPhysicalMB, own = SystemMonitor.OwnMemoryMB
+        Dim total = SystemMonitor.TotalPhysicalMB, own = SystemMonitor.OwnMemoryMB, load = SystemMonitor.MemoryLoadPercent
         _meterCpu.Value = cpu : _lblCpu.Text = $"{cpu:0}%"
         _meterCpu10.Value = cpu10 : _lblCpu10.Text = $"{cpu10:0}%"
-        _meterMemory.Value = SystemMonitor.MemoryLoadPercent
-        _lblMemory.Text = $"{SystemMonitor.MemoryLoadPercent:0}% ({SystemMonitor.UsedPhysicalMB:N0} de {total:N0} MB)"
+        _meterMemory.Value = load
+        _lblMemory.Text = $"{load:0}% ({SystemMonitor.UsedPhysicalMB:N0} de {total:N0} MB)"
         _meterOwn.Value = If(total > 0, own * 100 / total, 0)
         _lblOwn.Text = $"{own:N0} MB"
     End Sub
