@@ -260,7 +260,7 @@ Public Class MainForm
                                 Dim info = SelfUpdater.CheckForUpdate()
                                 If info IsNot Nothing Then
                                     Logger.Write("Actualización del programa encontrada: " & info.Version.ToString())
-                                    SelfUpdater.DownloadAndApply(info)
+                                    UI(Sub() ApplyProgramUpdate(info))
                                 End If
                             End Sub)
         End If
@@ -486,15 +486,19 @@ Public Class MainForm
         _lblProgramStatus.Text = "Hay una versión nueva: " & info.Version.ToString() & " " & info.Notes
         If MessageBox.Show(Me, _lblProgramStatus.Text & vbCrLf & vbCrLf & "¿Descargar e instalar ahora? Ixdario se cerrará.", "Ixdario",
                            MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
+        ApplyProgramUpdate(info)
+    End Sub
+
+    ' DownloadAndApply ends in Program.ExitApplication, which only ends the program from the UI thread.
+    Private Sub ApplyProgramUpdate(info As UpdateInfo)
         _lblProgramStatus.Text = "Descargando la actualización..."
-        RunInBackground(Sub()
-                            Try
-                                SelfUpdater.DownloadAndApply(info)
-                            Catch ex As Exception
-                                Logger.Write("Actualización fallida: " & ex.Message)
-                                UI(Sub() _lblProgramStatus.Text = "No se pudo actualizar: " & ex.Message)
-                            End Try
-                        End Sub)
+        _lblProgramStatus.Refresh()
+        Try
+            SelfUpdater.DownloadAndApply(info)
+        Catch ex As Exception
+            Logger.Write("Actualización fallida: " & ex.Message)
+            _lblProgramStatus.Text = "No se pudo actualizar: " & ex.Message
+        End Try
     End Sub
 
     ' ----- Configuración -----
