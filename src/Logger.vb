@@ -11,11 +11,14 @@ Public Module Logger
             Try
                 ' A new file name each month gives one log per month. Write failures are ignored,
                 ' but LogAdded is still raised.
-                Dim logFile = Path.Combine(AppPaths.LogsDir, "ixdario_" & DateTime.Now.ToString("yyyyMM") & ".log")
-                File.AppendAllText(logFile, s & Environment.NewLine)
+                File.AppendAllText(LogFilePath(), s & Environment.NewLine)
             Catch
             End Try
         End SyncLock
         RaiseEvent LogAdded(s)
     End Sub
+
+    Public Function LogFilePath() As String
+        Return Path.Combine(AppPaths.LogsDir, "ixdario_" & DateTime.Now.ToString("yyyyMM") & ".log")
+    End Function
 End Module

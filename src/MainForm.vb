@@ -161,7 +161,7 @@ Public Class MainForm
         AddHandler QuarantineManager.Changed, Sub() UI(Sub() LoadQuarantine())
 
         ' The log of this month is shown from its last lines.
-        Dim logFile = Path.Combine(AppPaths.LogsDir, "ixdario_" & Date.Now.ToString("yyyyMM") & ".log")
+        Dim logFile = Logger.LogFilePath()
         If File.Exists(logFile) Then
             For Each l In File.ReadAllLines(logFile).Reverse().Take(100).Reverse()
                 AddLine(_lstLog, l)
