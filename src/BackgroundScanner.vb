@@ -61,6 +61,16 @@ Public NotInheritable Class BackgroundScanner
         RaiseEvent StateChanged(s)
     End Sub
 
+    ''' <summary>
+    ''' True once Stop ran, or once a later Start gave the loop a new thread: a loop that Start
+    ''' replaced while it slept ends instead of running beside the new one.
+    ''' </summary>
+    Private Shared ReadOnly Property Stopping As Boolean
+        Get
+            Return _stop OrElse _thread IsNot Thread.CurrentThread
+        End Get
+    End Property
+
     Public Shared ReadOnly Property IsRunning As Boolean
         Get
             Return _thread IsNot Nothing AndAlso _thread.IsAlive
@@ -187,11 +197,11 @@ Public NotInheritable Class BackgroundScanner
     End Function
 
     ''' <summary>
-    ''' Any exception is logged and the loop retries after 10 s. The loop ends only when _stop is
+    ''' Any exception is logged and the loop retries after 10 s. The loop ends when Stopping is
     ''' set.
     ''' </summary>
     Private Shared Sub Loop_()
-        While Not _stop
+        While Not Stopping
             Try
                 Dim s = Settings.Current
                 If Not s.RealTimeProtection OrElse Not s.BackgroundScanEnabled Then
@@ -244,12 +254,19 @@ Public NotInheritable Class BackgroundScanner
                 End If
 
                 SetState($"Escaneando en segundo plano ({(If(pcLibre, "PC libre", "ritmo mínimo"))})")
+                Dim scanned = 0
                 For Each f In batch
                     ' CPU is checked again before each file, so a batch stops as soon as load
                     ' rises above the threshold.
-                    If _stop OrElse SystemMonitor.CpuPercent > s.CpuInstantThreshold Then Exit For
+                    If Stopping OrElse SystemMonitor.CpuPercent > s.CpuInstantThreshold Then Exit For
                     ScanOne(f)
+                    scanned += 1
                     SleepMs(idlePause)
+                Next
+                ' The folders of the files that a stopped batch left are queued again, so those
+                ' files come back in a later batch.
+                For Each f In batch.Skip(scanned)
+                    MarkHot(f)
                 Next
                 SleepMs(pauseBetween)
             Catch ex As Exception
@@ -257,7 +274,8 @@ Public NotInheritable Class BackgroundScanner
                 SleepMs(10000)
             End Try
         End While
-        SetState("Detenido")
+        ' A loop replaced by a later Start leaves the state to the new one.
+        If _thread Is Nothing Then SetState("Detenido")
     End Sub
 
     Private Shared Sub ScanOne(f As String)
@@ -294,11 +312,14 @@ Public NotInheritable Class BackgroundScanner
             If folder Is Nothing Then Exit While
             Try
                 If IO.Directory.Exists(folder) Then
-                    ' Only top-level files are taken. Subfolders of a hot folder are not entered
-                    ' here.
+                    ' Only top-level files are taken, and those already scanned as they are now are
+                    ' passed over. Subfolders of a hot folder are not entered here. When the batch
+                    ' fills, the folder is queued again for the files that did not fit.
                     For Each fp In IO.Directory.EnumerateFiles(folder)
+                        If result.Count >= count Then MarkHot(fp) : Exit For
+                        Dim prev As Date
+                        If _seen.TryGetValue(fp, prev) AndAlso prev = IO.File.GetLastWriteTimeUtc(fp) Then Continue For
                         result.Add(fp)
-                        If result.Count >= count Then Exit For
                     Next
                 End If
             Catch
@@ -322,6 +343,8 @@ Public NotInheritable Class BackgroundScanner
             While result.Count < count AndAlso _crawl.Count > 0
                 Dim dir = _crawl.Pop()
                 Try
+                    ' A file that a full batch left on the stack is taken as it is.
+                    If IO.File.Exists(dir) Then result.Add(dir) : Continue While
                     ' Subfolders are pushed before files are read, so the walk is depth-first and
                     ' the folder's children stay on the stack even if the batch fills.
                     For Each sub_ In IO.Directory.EnumerateDirectories(dir)
@@ -334,9 +357,10 @@ Public NotInheritable Class BackgroundScanner
                         Catch
                         End Try
                     Next
+                    ' Files past a full batch are pushed too, above the subfolders, so they come
+                    ' first in the next batches.
                     For Each fp In IO.Directory.EnumerateFiles(dir)
-                        result.Add(fp)
-                        If result.Count >= count Then Exit For
+                        If result.Count < count Then result.Add(fp) Else _crawl.Push(fp)
                     Next
                 Catch
                 End Try
@@ -373,7 +397,7 @@ Public NotInheritable Class BackgroundScanner
 
     Private Shared Sub SleepMs(ms As Integer)
         Dim waited = 0
-        While waited < ms AndAlso Not _stop
+        While waited < ms AndAlso Not Stopping
             ' Sleeps in slices of at most 500 ms, so Stop takes effect within about half a second.
             ' For example, 1200 ms runs as 500 + 500 + 200.
             Thread.Sleep(Math.Min(500, ms - waited))

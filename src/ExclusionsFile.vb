@@ -66,8 +66,10 @@ Public Module ExclusionsFile
                     If File.Exists(FilePath) Then
                         Dim w = File.GetLastWriteTimeUtc(FilePath)
                         If w <> _lastWriteUtc Then
-                            _lastWriteUtc = w
+                            ' The write time is kept only after a good read, so a failed read is
+                            ' tried again on the next check.
                             _paths = Parse(File.ReadAllLines(FilePath))
+                            _lastWriteUtc = w
                         End If
                     Else
                         _paths = New List(Of String)()

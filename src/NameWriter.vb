@@ -21,8 +21,9 @@ Public NotInheritable Class NameWriter
     End Sub
 
     Public Function Add(ByVal name As String) As Integer
-        ' Fast path for runs of the same name.
-        If name = _lastName Then Return _lastId
+        ' Fast path for runs of the same name. String.Equals, unlike =, does not take "" for
+        ' Nothing, so a first empty name is still written.
+        If String.Equals(name, _lastName) Then Return _lastId
         Dim id As Integer
         If _cache.TryGetValue(name, id) Then
             _lastName = name

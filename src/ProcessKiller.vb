@@ -15,7 +15,10 @@ Public NotInheritable Class ProcessKiller
         If String.IsNullOrEmpty(filePath) Then Return 0
         Dim killed As Integer = 0
         ' Skips this process so it never ends itself.
-        Dim self As Integer = Process.GetCurrentProcess().Id
+        Dim self As Integer
+        Using current = Process.GetCurrentProcess()
+            self = current.Id
+        End Using
         For Each p As Process In Process.GetProcesses()
             Try
                 If p.Id = self Then Continue For
@@ -38,6 +41,8 @@ Public NotInheritable Class ProcessKiller
                 End If
             Catch
                 ' Proceso protegido o ya finalizado; lo omitimos.
+            Finally
+                p.Dispose()
             End Try
         Next
         If killed > 0 Then Logger.Write(String.Format("Proceso cerrado ({0}) por amenaza: {1}", killed, Path.GetFileName(filePath)))

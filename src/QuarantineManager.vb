@@ -27,7 +27,8 @@ Public Class QuarantineManager
 
     ''' <summary>
     ''' Returns an empty list if the index is missing or cannot be read. The read error is logged,
-    ''' not thrown.
+    ''' not thrown, and an unreadable index is renamed aside so the next save does not write over
+    ''' its records.
     ''' </summary>
     Public Shared Function GetAll() As List(Of QuarantineEntry)
         SyncLock _lock
@@ -40,6 +41,10 @@ Public Class QuarantineManager
                 End If
             Catch ex As Exception
                 Logger.Write("Error leyendo índice de cuarentena: " & ex.Message)
+                Try
+                    File.Move(IndexFile, Path.ChangeExtension(IndexFile, DateTime.Now.ToString("yyyyMMddHHmmss") & ".dañado"))
+                Catch
+                End Try
             End Try
             Return New List(Of QuarantineEntry)
         End SyncLock
@@ -52,8 +57,9 @@ Public Class QuarantineManager
                 x.Serialize(fs, list)
             End Using
         End SyncLock
-        ' Raised after the file is closed and outside the lock, so handlers that call GetAll see
-        ' the new index.
+        ' Raised after the file is closed and outside this lock, so handlers that call GetAll see
+        ' the new index. Quarantine still holds the lock here; the main window's handler only
+        ' queues its reload on the UI thread.
         RaiseEvent Changed()
     End Sub
 
@@ -89,9 +95,13 @@ Public Class QuarantineManager
             File.SetAttributes(r.FilePath, FileAttributes.Normal)
             File.Delete(r.FilePath)
 
-            Dim list = GetAll()
-            list.Add(entry)
-            SaveAll(list)
+            ' Read, add and save under one lock, so a quarantine on another thread does not save
+            ' over this entry.
+            SyncLock _lock
+                Dim list = GetAll()
+                list.Add(entry)
+                SaveAll(list)
+            End SyncLock
             Logger.Write($"CUARENTENA: {r.ThreatName} -> {r.FilePath}")
             Return True
         Catch ex As Exception

@@ -137,6 +137,7 @@ Public Class Scanner
             End If
 
         Catch ex As Exception
+            Logger.Write("No se pudo analizar " & filePath & ": " & ex.Message)
         End Try
         Return Nothing
     End Function

@@ -20,9 +20,10 @@ Public Class SelfUpdater
         End Get
     End Property
 
-    ''' <summary>Habilita TLS 1.2/1.3 en .NET Framework 4.x antiguo.</summary>
+    ''' <summary>Habilita TLS 1.2/1.3 en .NET Framework 4.x antiguo; TLS 1.3 solo donde el marco lo conoce.</summary>
     Private Shared Function Tls() As Net.SecurityProtocolType
-        Return CType(3072 Or 12288, Net.SecurityProtocolType)
+        ' Frameworks before 4.8 lack Tls13 (12288) and throw NotSupportedException for it.
+        Return CType(3072 Or If([Enum].IsDefined(GetType(Net.SecurityProtocolType), 12288), 12288, 0), Net.SecurityProtocolType)
     End Function
 
     ''' <summary>
@@ -95,6 +96,12 @@ Public Class SelfUpdater
            Not hash.Equals(info.Sha256, StringComparison.OrdinalIgnoreCase) Then
             File.Delete(tmp)
             Throw New InvalidDataException("El hash del archivo descargado no coincide. Actualización cancelada.")
+        End If
+        ' A hash taken from the same download (ByHash), or none at all, vouches for nothing: then
+        ' only a valid digital signature lets the installer run.
+        If (info.ByHash OrElse String.IsNullOrEmpty(info.Sha256)) AndAlso Not TrustVerifier.IsTrusted(tmp) Then
+            File.Delete(tmp)
+            Throw New InvalidDataException("El instalador no trae hash en el manifiesto ni firma digital válida. Actualización cancelada.")
         End If
 
         Using fs = File.OpenRead(tmp)

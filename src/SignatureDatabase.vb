@@ -20,9 +20,10 @@ Public NotInheritable Class SignatureDatabase
     Private Shared _names As NameTable
     ''' <summary>
     ''' Guards the three tables: Lookup and Count read under it, and loading or swapping tables
-    ''' writes under it.
+    ''' writes under it. Recursion is allowed, so Rebuild can reopen the tables through
+    ''' LoadFromDisk before it releases the lock.
     ''' </summary>
-    Private Shared ReadOnly _rw As New ReaderWriterLockSlim()
+    Private Shared ReadOnly _rw As New ReaderWriterLockSlim(LockRecursionPolicy.SupportsRecursion)
 
     ' Identificadores fijos de nombre en la tabla de nombres.
     Private Const ID_VIRUSSHARE As Integer = 0
@@ -108,9 +109,8 @@ Public NotInheritable Class SignatureDatabase
                 "# Firmas propias: un hash SHA256 o MD5 por línea, opcionalmente seguido de un nombre" & Environment.NewLine &
                 "# ejemplo: 44d88612fea8a8f36de82e1278abb02f EICAR-Test" & Environment.NewLine)
         End If
-        ' Count takes the read lock, so it is read only after the write lock above is
-        ' released. The lock uses the default no-recursion policy, so taking the read lock
-        ' while still holding the write lock would throw.
+        ' Count takes the read lock, so it is read after the write lock above is released
+        ' (Rebuild still holds its own write lock here, which the recursion policy allows).
         Logger.Write("Firmas cargadas: " & Count.ToString("N0"))
     End Sub
 
@@ -303,15 +303,14 @@ Public NotInheritable Class SignatureDatabase
         For Each db As String In {"main.cvd", "daily.cvd"}
             If progress IsNot Nothing Then progress.Invoke("ClamAV: comprobando " & db)
             Dim dest As String = Path.Combine(ClamDir, db)
-            Dim r As DlResult = Download(s.ClamAvMirror.TrimEnd("/"c) & "/" & db, dest, Nothing, True, ClamUserAgent)
+            ' An invalid body (a block page, say) is refused before it replaces the cached copy.
+            Dim r As DlResult = Download(s.ClamAvMirror.TrimEnd("/"c) & "/" & db, dest, Nothing, True, ClamUserAgent, AddressOf ClamAvReader.IsValidDatabase)
             Select Case r
                 Case DlResult.Downloaded
-                    If ClamAvReader.IsValidDatabase(dest) Then
-                        anyNew = True
-                        anyChecked = True
-                    Else
-                        Logger.Write("ClamAV: el archivo descargado no es válido (posible bloqueo del servidor): " & db)
-                    End If
+                    anyNew = True
+                    anyChecked = True
+                Case DlResult.Invalid
+                    Logger.Write("ClamAV: el archivo descargado no es válido (posible bloqueo del servidor): " & db)
                 Case DlResult.NotModified : anyChecked = True
             End Select
         Next
@@ -341,14 +340,21 @@ Public NotInheritable Class SignatureDatabase
             Dim url As String = s.SignatureSources(idx).Trim()
             If url.Length = 0 Then Continue For
             If progress IsNot Nothing Then progress.Invoke("Descargando " & url)
-            ' The cache file is named by the source's position in the list. If-Modified-Since
-            ' lets an unchanged list answer with a 304.
-            Dim r As DlResult = Download(url, Path.Combine(CacheDir, String.Format("extra_{0}.dat", idx)), Nothing, True)
+            ' The cache file is named after the source's address, so it never passes to another
+            ' source. If-Modified-Since lets an unchanged list answer with a 304.
+            Dim r As DlResult = Download(url, ExtraCacheFile(url), Nothing, True)
             If r = DlResult.Downloaded Then anyNew = True : anyChecked = True
             If r = DlResult.NotModified Then anyChecked = True
         Next
         If Not anyChecked Then Return Nothing
         Return anyNew
+    End Function
+
+    ''' <summary>Cache file of an extra source, named after the MD5 of its address.</summary>
+    Private Shared Function ExtraCacheFile(url As String) As String
+        Using md5 = System.Security.Cryptography.MD5.Create()
+            Return Path.Combine(CacheDir, "extra_" & HashUtil.ToHex(md5.ComputeHash(Encoding.UTF8.GetBytes(url))) & ".dat")
+        End Using
     End Function
 
     ''' <summary>
@@ -369,14 +375,16 @@ Public NotInheritable Class SignatureDatabase
         NotModified
         NotFound
         Failed
+        Invalid
     End Enum
 
     ''' <param name="userAgent">Si se indica, reemplaza al user-agent por defecto de Ixdario (usado ante el mirror de ClamAV).</param>
-    Private Shared Function Download(url As String, dest As String, headers As Dictionary(Of String, String), useIfModified As Boolean, Optional userAgent As String = Nothing) As DlResult
+    ''' <param name="isValid">Si se indica, el archivo descargado solo reemplaza al anterior cuando la función lo acepta.</param>
+    Private Shared Function Download(url As String, dest As String, headers As Dictionary(Of String, String), useIfModified As Boolean, Optional userAgent As String = Nothing, Optional isValid As Func(Of String, Boolean) = Nothing) As DlResult
         ' Downloaded means dest was replaced, NotModified and NotFound come from a 304 or 404,
-        ' and Failed covers every other error. The body goes to dest plus ".part" first, so an
-        ' interrupted download never overwrites the previous copy, and the partial file is
-        ' deleted below.
+        ' Invalid means isValid refused the body and dest was kept, and Failed covers every other
+        ' error. The body goes to dest plus ".part" first, so an interrupted download never
+        ' overwrites the previous copy, and the partial file is deleted below.
         Dim tmp As String = dest & ".part"
         Try
             Dim req As HttpWebRequest = DirectCast(WebRequest.Create(url), HttpWebRequest)
@@ -406,6 +414,10 @@ Public NotInheritable Class SignatureDatabase
                         s.CopyTo(fs, 65536)
                     End Using
                 End Using
+                If isValid IsNot Nothing AndAlso Not isValid(tmp) Then
+                    File.Delete(tmp)
+                    Return DlResult.Invalid
+                End If
                 ' This is reached only after the whole body is copied. The old file is removed
                 ' first because File.Move does not overwrite an existing target.
                 If File.Exists(dest) Then File.Delete(dest)
@@ -420,14 +432,15 @@ Public NotInheritable Class SignatureDatabase
         Catch ex As WebException
             ' HttpWebRequest raises a 304 or 404 as a WebException, so those outcomes are read
             ' from the attached response here.
-            Dim http = TryCast(ex.Response, HttpWebResponse)
-            If http IsNot Nothing Then
-                If http.StatusCode = HttpStatusCode.NotModified Then Return DlResult.NotModified
-                If http.StatusCode = HttpStatusCode.NotFound Then Return DlResult.NotFound
-                Logger.Write(String.Format("Descarga fallida ({0} {1}): {2}", CInt(http.StatusCode), http.StatusDescription, MaskKey(url)))
-            Else
-                Logger.Write("Descarga fallida: " & MaskKey(url) & " - " & ex.Message)
-            End If
+            Using http = TryCast(ex.Response, HttpWebResponse)
+                If http IsNot Nothing Then
+                    If http.StatusCode = HttpStatusCode.NotModified Then Return DlResult.NotModified
+                    If http.StatusCode = HttpStatusCode.NotFound Then Return DlResult.NotFound
+                    Logger.Write(String.Format("Descarga fallida ({0} {1}): {2}", CInt(http.StatusCode), http.StatusDescription, MaskKey(url)))
+                Else
+                    Logger.Write("Descarga fallida: " & MaskKey(url) & " - " & ex.Message)
+                End If
+            End Using
         Catch ex As Exception
             Logger.Write("Descarga fallida: " & MaskKey(url) & " - " & ex.Message)
         End Try
@@ -475,8 +488,8 @@ Public NotInheritable Class SignatureDatabase
             names.Add("Firma propia")      ' 1
             names.Add("Lista pública")     ' 2
 
-            ' 1 · VirusShare
-            Dim vsFiles As String() = Directory.GetFiles(VirusShareDir, "VirusShare_*.md5").OrderBy(Function(x) x).ToArray()
+            ' 1 · VirusShare — solo si está activada, como ClamAV.
+            Dim vsFiles As String() = If(Settings.Current.VirusShareEnabled, Directory.GetFiles(VirusShareDir, "VirusShare_*.md5").OrderBy(Function(x) x).ToArray(), New String() {})
             ' Progress is reported on every tenth file, counting from 1.
             For i As Integer = 0 To vsFiles.Length - 1
                 If i Mod 10 = 0 AndAlso progress IsNot Nothing Then progress.Invoke(String.Format("Procesando VirusShare ({0}/{1})...", i + 1, vsFiles.Length))
@@ -508,8 +521,8 @@ Public NotInheritable Class SignatureDatabase
                 Next
             End If
 
-            ' 3 · Fuentes extra descargadas
-            For Each extra In Directory.GetFiles(CacheDir, "extra_*.dat")
+            ' 3 · Fuentes extra descargadas, solo las que siguen en la lista
+            For Each extra In Settings.Current.SignatureSources.Select(Function(u) ExtraCacheFile(u.Trim())).Where(AddressOf File.Exists)
                 Try
                     For Each line In OpenLines(extra)
                         If line.Length = 0 OrElse line(0) = "#"c Then Continue For
@@ -563,6 +576,9 @@ Public NotInheritable Class SignatureDatabase
                 If File.Exists(target) Then File.Delete(target)
                 File.Move(Path.Combine(buildDir, f), target)
             Next
+            ' The new tables are opened before the lock is released, so no Lookup finds them
+            ' closed. LoadFromDisk takes the write lock again, which the recursion policy allows.
+            LoadFromDisk()
         Finally
             _rw.ExitWriteLock()
         End Try
@@ -570,9 +586,6 @@ Public NotInheritable Class SignatureDatabase
         ' A failure to delete the emptied build folder is ignored, since the next rebuild
         ' removes it anyway.
         Try : Directory.Delete(buildDir, True) : Catch : End Try
-        ' LoadFromDisk takes the write lock itself, so it must run after ExitWriteLock above.
-        ' Calling it inside the lock would throw, because the lock does not allow recursion.
-        LoadFromDisk()
         Logger.Write(String.Format("Base reconstruida: {0:N0} MD5 + {1:N0} SHA256", md5Count, count32))
         If progress IsNot Nothing Then progress.Invoke(String.Format("Base actualizada: {0:N0} firmas", md5Count + count32))
     End Sub

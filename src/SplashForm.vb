@@ -26,9 +26,11 @@ Public Class SplashForm
             .Size = New Size(520, 300)
         }
         If pic.Image Is Nothing Then
+            ' One font for every repaint.
+            Dim titleFont As New Font("Segoe UI Semibold", 22)
             AddHandler pic.Paint, Sub(s, e)
                                       e.Graphics.DrawString("LannoRen System",
-                                          New Font("Segoe UI Semibold", 22),
+                                          titleFont,
                                           Brushes.White, 40, 120)
                                   End Sub
         End If

@@ -64,7 +64,7 @@ Public Class NetworkTests
         Dim listed = WriteFile(_work, "listado.exe", "firma propia")
         File.AppendAllText(SignatureDatabase.CustomFile, Sha256Of(listed) & vbLf)
         File.Copy(Path.Combine(TestBin, "Ixdario_Setup.exe"), Path.Combine(StubRoot, "Ixdario_Setup.exe"))
-        File.WriteAllText(Path.Combine(StubRoot, "version.xml"), "<update><version>99.0.0.0</version></update>")
+        File.WriteAllText(Path.Combine(StubRoot, "version.xml"), "<update><version>99.0.0.0</version><sha256>" & Sha256Of(Path.Combine(StubRoot, "Ixdario_Setup.exe")) & "</sha256></update>")
         Dim record = Path.Combine(Path.GetTempPath(), "installer-args.txt")
         If File.Exists(record) Then File.Delete(record)
         With Settings.Current
@@ -99,6 +99,9 @@ Public Class NetworkTests
         If File.Exists(record) Then File.Delete(record)
         Dim info As New UpdateInfo With {.Url = StubUrl & "Ixdario_Setup.exe", .Sha256 = New String("0"c, 64)}
         Assert.Throws(Of InvalidDataException)(Sub() SelfUpdater.DownloadAndApply(info))
+        ' Without a hash from the manifest, only a valid digital signature lets the installer run.
+        Assert.Throws(Of InvalidDataException)(Sub() SelfUpdater.DownloadAndApply(New UpdateInfo With {.Url = info.Url}))
+        Assert.Throws(Of InvalidDataException)(Sub() SelfUpdater.DownloadAndApply(New UpdateInfo With {.Url = info.Url, .Sha256 = Sha256Of(setup), .ByHash = True}))
         Assert.False(File.Exists(record))
 
         info.Sha256 = Sha256Of(setup)

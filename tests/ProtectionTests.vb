@@ -44,13 +44,59 @@ Public Class ProtectionTests
         Dim hot = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "ixdario-prueba-fondo")
         Directory.CreateDirectory(hot)
         Try
+            Settings.Current.ScanOpenedFolders = False
             BackgroundScanner.Start()
+            Dim first = CType(GetType(BackgroundScanner).GetField("_thread", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Threading.Thread)
+            Threading.Thread.Sleep(1000)
+            ' A second Start while the loop sleeps ends the first loop instead of running beside it.
+            Settings.Current.ScanOpenedFolders = True
+            BackgroundScanner.Start()
+            Assert.True(WaitFor(Function() Not first.IsAlive, 5))
             Assert.True(WaitFor(Function() states.Contains("En espera"), 5))
             Threading.Thread.Sleep(1000)
             Dim f = WriteFile(hot, "juego.jpg.scr", "algo")
             Assert.True(WaitFor(Function() QuarantineManager.GetAll().Any(Function(e) e.OriginalPath = f), 40))
             Assert.True(BackgroundScanner.FilesScannedTotal > 0)
             Assert.Contains(states, Function(s) s.StartsWith("Escaneando en segundo plano"))
+        Finally
+            BackgroundScanner.Stop()
+            RemoveHandler BackgroundScanner.StateChanged, handler
+            Directory.Delete(hot, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Background_scanner_takes_every_file_of_large_folders_also_after_a_batch_stops_on_CPU()
+        With Settings.Current
+            .CpuAverageThreshold = 100
+            .CpuInstantThreshold = 100
+            .IdleMinutesForFullSpeed = 0
+            .LastFullDiskScan = Date.Now
+        End With
+        ' More files than a batch of 15 in a folder of the full crawl and in a hot folder; the
+        ' first batch, the 15 files of another crawl folder, stops at once on a rise in CPU, which
+        ' passes while the loop waits.
+        Dim crawl = Path.Combine(_work, "recorrido"), first = Path.Combine(_work, "lote")
+        Dim hot = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "ixdario-prueba-lote")
+        For Each d In {crawl, first, hot}
+            Directory.CreateDirectory(d)
+        Next
+        Dim files = Enumerable.Range(0, 17).SelectMany(Function(i) {WriteFile(crawl, $"c{i}.pdf.exe", "c" & i), WriteFile(hot, $"h{i}.pdf.exe", "h" & i)}).
+            Concat(Enumerable.Range(0, 15).Select(Function(i) WriteFile(first, $"l{i}.pdf.exe", "l" & i))).ToList()
+        Dim stack = GetType(BackgroundScanner).GetField("_crawl", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+        stack.Push(crawl) : stack.Push(first)
+        SetShared(GetType(BackgroundScanner), "_crawlActive", True)
+        Dim tripped = False
+        Dim handler = Sub(t As String)
+                          If t.StartsWith("Escaneando") AndAlso Not tripped Then tripped = True : Settings.Current.CpuInstantThreshold = -1
+                          If t.StartsWith("Esperando") Then Settings.Current.CpuInstantThreshold = 100
+                      End Sub
+        AddHandler BackgroundScanner.StateChanged, handler
+        Try
+            BackgroundScanner.Start()
+            Threading.Thread.Sleep(1000)
+            files.Add(WriteFile(hot, "nuevo.pdf.exe", "nuevo"))
+            Assert.True(WaitFor(Function() QuarantineManager.GetAll().Count = files.Count, 60), QuarantineManager.GetAll().Count & " de " & files.Count)
         Finally
             BackgroundScanner.Stop()
             RemoveHandler BackgroundScanner.StateChanged, handler

@@ -53,6 +53,15 @@ Public Class QuarantineTests
     End Sub
 
     <Fact>
+    Public Sub An_unreadable_index_is_kept_aside_and_not_written_over()
+        Directory.CreateDirectory(AppPaths.QuarantineDir)
+        Dim broken = "<ArrayOfQuarantineEntry><QuarantineEntry><Id>cortado"
+        File.WriteAllText(Path.Combine(AppPaths.QuarantineDir, "index.xml"), broken)
+        QuarantineNew("despues.exe", "nuevo")
+        Assert.Contains(Directory.GetFiles(AppPaths.QuarantineDir, "index*"), Function(f) File.ReadAllText(f) = broken)
+    End Sub
+
+    <Fact>
     Public Sub Delete_permanently_removes_the_file_and_the_entry()
         Dim e = QuarantineNew("borrar.exe", "basura")
         Dim changed = 0

@@ -61,5 +61,14 @@ Public Class SignatureTests
         SignatureDatabase.UpdateFromInternet(Sub(m) messages.Add(m))
         Assert.Equal(built, File.GetLastWriteTimeUtc(Path.Combine(AppPaths.SignaturesDir, "md5.db")))
         Assert.StartsWith("No hay firmas nuevas", messages.Last())
+
+        ' A block page from the mirror leaves the last good database, and a list taken off the
+        ' settings no longer counts.
+        File.WriteAllText(Path.Combine(StubRoot, "clamav", "main.cvd"), "<html>bloqueado</html>")
+        Settings.Current.LastClamAvDownload = Date.MinValue
+        Settings.Current.SignatureSources.Clear()
+        SignatureDatabase.UpdateFromInternet(Nothing, True)
+        Assert.Equal("ClamAV: Win.Mirror", s.ScanFile(cl).ThreatName)
+        Assert.Null(s.ScanFile(ex))
     End Sub
 End Class
