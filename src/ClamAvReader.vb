@@ -41,7 +41,7 @@ Public NotInheritable Class ClamAvReader
             ' Bytes 1F 8B at offset 512 mark a gzip stream. The position is then rewound, so
             ' either reader starts at 512.
             Dim magic = New Byte(1) {}
-            Call fs.Read(magic, 0, 2)
+            fs.Read(magic, 0, 2)
             fs.Position = 512
             Dim inner As Stream = fs
             ' leaveOpen keeps fs open when the GZipStream is disposed. The Using block closes fs.
@@ -106,7 +106,7 @@ Public NotInheritable Class ClamAvReader
             sub_.Drain()
             ' sz = 700 gives pad 324. sz = 1024 gives 0.
             Dim pad = CInt((512 - sz Mod 512) Mod 512)
-            If pad > 0 Then Call ReadExact(s, New Byte(pad - 1) {}, pad)
+            If pad > 0 Then ReadExact(s, New Byte(pad - 1) {}, pad)
         Loop
         Return count
     End Function

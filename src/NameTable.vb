@@ -35,14 +35,14 @@ Public NotInheritable Class NameTable
             _idx.Position = id * 8L
             ' For the last id only 8 bytes come back, and its end comes from the data file length
             ' instead.
-            Call _idx.Read(rec, 0, 16)
+            _idx.Read(rec, 0, 16)
             Dim off = BitConverter.ToInt64(rec, 0)
             Dim epos = If(id + 1 < _count, BitConverter.ToInt64(rec, 8), _dat.Length)
             ' Names are cut to at most 512 bytes.
             Dim len = CInt(Math.Min(epos - off, 512))
             Dim buf = New Byte(len - 1) {}
             _dat.Position = off
-            Call _dat.Read(buf, 0, len)
+            _dat.Read(buf, 0, len)
             Return Encoding.UTF8.GetString(buf)
         End SyncLock
     End Function

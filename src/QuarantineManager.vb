@@ -7,8 +7,7 @@ Imports System.Xml.Serialization
 ''' </summary>
 Public Class QuarantineManager
 
-    Public Delegate Sub ChangedEventHandler()
-    Public Shared Event Changed As ChangedEventHandler
+    Public Shared Event Changed()
 
     ''' <summary>
     ''' XOR with one fixed byte undoes itself, so XorCopy both encodes into quarantine and decodes
@@ -214,7 +213,7 @@ Public Class QuarantineManager
                 If n <= 0 Then Exit Do
                 For i = 0 To n - 1
                     ' Only the n bytes actually read are transformed and written.
-                    buf(i) = CByte(buf(i) Xor XorKey)
+                    buf(i) = buf(i) Xor XorKey
                 Next
                 fout.Write(buf, 0, n)
             Loop

@@ -77,7 +77,7 @@ Public Class ThreatAlertForm
 
         Dim btnQuarantine = Theme.MakeButton("Enviar a cuarentena", True)
         btnQuarantine.Location = New Point(20, 284) : btnQuarantine.BackColor = Theme.Danger : btnQuarantine.FlatAppearance.BorderColor = Theme.Danger
-        AddHandler btnQuarantine.Click, Sub() [Finish](ThreatAction.Quarantine)
+        AddHandler btnQuarantine.Click, Sub() Finish(ThreatAction.Quarantine)
 
         Dim btnAllow = Theme.MakeButton("Permitir", False)
         btnAllow.Location = New Point(200, 284)
@@ -89,7 +89,7 @@ Public Class ThreatAlertForm
                 If _chkRemember.Checked AndAlso
                     MessageBox.Show(Me, "El archivo no volverá a detectarse nunca más. ¿Confirmás que es de confianza?",
                                     "Ixdario", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) <> DialogResult.Yes Then Return
-                [Finish](ThreatAction.Allow)
+                Finish(ThreatAction.Allow)
             End Sub
 
         Dim btnVt = Theme.MakeButton("Consultar en VirusTotal", False)

@@ -12,8 +12,7 @@ Public Class UsbGuard
     Public Const DBT_DEVICEARRIVAL As Integer = &H8000
     Private Const DBT_DEVTYP_VOLUME As Integer = &H2
 
-    Public Delegate Sub UsbEventEventHandler(message As String, isThreat As Boolean)
-    Public Shared Event UsbEvent As UsbEventEventHandler
+    Public Shared Event UsbEvent(message As String, isThreat As Boolean)
 
     <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)>
     Private Structure DEV_BROADCAST_HDR
@@ -46,7 +45,7 @@ Public Class UsbGuard
                     ' Each of the 26 bits maps to a letter. For example, unitmask &H10 sets bit 4,
                     ' which gives "E:\".
                     For i = 0 To 25
-                        If (vol.dbcv_unitmask And (CInt(1) << i)) <> 0 Then
+                        If (vol.dbcv_unitmask And (1 << i)) <> 0 Then
                             ' root is declared inside the loop, so each queued lambda captures its
                             ' own drive letter.
                             Dim root = Chr(Asc("A"c) + i) & ":\"
