@@ -54,7 +54,7 @@ Public Module Program
 
         ' Habilita TLS 1.2 y TLS 1.3 (12288) y optimiza conexiones salientes
         ServicePointManager.SecurityProtocol =
-            SecurityProtocolType.Tls12 Or CType(12288, SecurityProtocolType)
+            SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13
         ' This allows up to 8 simultaneous connections per host instead of the framework's low
         ' default for client apps.
         ServicePointManager.DefaultConnectionLimit = 8

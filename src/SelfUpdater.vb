@@ -21,9 +21,9 @@ Public Class SelfUpdater
     End Property
 
     ''' <summary>Habilita TLS 1.2/1.3 en .NET Framework 4.x antiguo; TLS 1.3 solo donde el marco lo conoce.</summary>
-    Private Shared Function Tls() As Net.SecurityProtocolType
-        ' Frameworks before 4.8 lack Tls13 (12288) and throw NotSupportedException for it.
-        Return CType(3072 Or If([Enum].IsDefined(GetType(Net.SecurityProtocolType), 12288), 12288, 0), Net.SecurityProtocolType)
+    Private Shared Function Tls() As SecurityProtocolType
+        ' Frameworks before 4.8 lack Tls13 and throw NotSupportedException for it.
+        Return SecurityProtocolType.Tls12 Or If([Enum].IsDefined(GetType(SecurityProtocolType), SecurityProtocolType.Tls13), SecurityProtocolType.Tls13, 0)
     End Function
 
     ''' <summary>
