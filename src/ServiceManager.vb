@@ -14,7 +14,7 @@ Public Module ServiceManager
     Public Function Exists() As Boolean
         ' sc query exits with 0 only when the service is registered. A -1 from ScRun also
         ' reads as not existing.
-        Return Sc("query Dam32Watchdog") = 0
+        Return Sc("query " & ServiceName) = 0
     End Function
 
     ''' <summary>Instala el servicio si falta y lo deja corriendo. Devuelve True si quedó en ejecución.</summary>
@@ -28,15 +28,15 @@ Public Module ServiceManager
                 Dim q = Chr(34)
                 ' sc.exe needs the space after "binPath=", "start=" and "DisplayName=". The
                 ' path is quoted so spaces in it survive.
-                Dim code = Sc("create Dam32Watchdog binPath= " & q & ServiceExe & q & " start= auto DisplayName= " & q & "LannoRen Watchdog" & q)
-                Sc("description Dam32Watchdog " & q & "Mantiene LannoRen en ejecucion y lo inicia con Windows." & q)
+                Dim code = Sc("create " & ServiceName & " binPath= " & q & ServiceExe & q & " start= auto DisplayName= " & q & "LannoRen Watchdog" & q)
+                Sc("description " & ServiceName & " " & q & "Mantiene LannoRen en ejecucion y lo inicia con Windows." & q)
                 Logger.Write(String.Format("Servicio: creación código {0}.", code))
             End If
             ' Applied on every call, so an existing service also gets this policy. It restarts
             ' after 5000 ms on each of the first three failures, and the failure count resets
             ' after 86400 seconds (one day).
-            Sc("failure Dam32Watchdog reset= 86400 actions= restart/5000/restart/5000/restart/5000")
-            Sc("start Dam32Watchdog")
+            Sc("failure " & ServiceName & " reset= 86400 actions= restart/5000/restart/5000/restart/5000")
+            Sc("start " & ServiceName)
             ' Reports whether the service is registered, not whether it started.
             Return Exists()
         Catch ex As Exception
@@ -46,14 +46,14 @@ Public Module ServiceManager
     End Function
 
     Public Sub Remove()
-        Sc("stop Dam32Watchdog")
-        Sc("delete Dam32Watchdog")
+        Sc("stop " & ServiceName)
+        Sc("delete " & ServiceName)
     End Sub
 
     ''' <summary>Texto legible del estado del servicio.</summary>
     Public Function StatusText() As String
         If Not Exists() Then Return "No instalado"
-        Dim text = ScOutput("query Dam32Watchdog")
+        Dim text = ScOutput("query " & ServiceName)
         ' Matches the English state names that sc prints. Any other output reads as just
         ' installed.
         If text.IndexOf("RUNNING", StringComparison.OrdinalIgnoreCase) >= 0 Then Return "En ejecución"
