@@ -91,7 +91,7 @@ Public NotInheritable Class BackgroundScanner
         End If
         _stop = False
         StartFolderWatchers()
-        _thread = New Thread(AddressOf Loop_) With {
+        _thread = New Thread(AddressOf RunLoop) With {
             .IsBackground = True,
             .Priority = ThreadPriority.Lowest
         }
@@ -156,15 +156,15 @@ Public NotInheritable Class BackgroundScanner
     ''' Recibe un aviso de archivo creado/modificado y guarda su carpeta en
     ''' la cola "caliente" para que el hilo de fondo la escanee pronto.
     ''' </summary>
-    Private Shared Sub MarkHot(patha As String)
+    Private Shared Sub MarkHot(changedPath As String)
         Try
             Dim dir As String
             ' Create and rename events can name a directory. For a file, its containing folder is
             ' queued, so the whole folder gets scanned.
-            If IO.Directory.Exists(patha) Then
-                dir = patha
+            If IO.Directory.Exists(changedPath) Then
+                dir = changedPath
             Else
-                dir = IO.Path.GetDirectoryName(patha)
+                dir = IO.Path.GetDirectoryName(changedPath)
             End If
             If String.IsNullOrEmpty(dir) Then Return
 
@@ -200,7 +200,7 @@ Public NotInheritable Class BackgroundScanner
     ''' Any exception is logged and the loop retries after 10 s. The loop ends when Stopping is
     ''' set.
     ''' </summary>
-    Private Shared Sub Loop_()
+    Private Shared Sub RunLoop()
         While Not Stopping
             Try
                 Dim s = Settings.Current
@@ -231,12 +231,12 @@ Public NotInheritable Class BackgroundScanner
                     Continue While
                 End If
 
-                Dim pesado = Not String.Equals(s.ScanProfile, "intenso", StringComparison.OrdinalIgnoreCase)
+                Dim gentleProfile = Not String.Equals(s.ScanProfile, "intenso", StringComparison.OrdinalIgnoreCase)
 
                 Dim batchSize As Integer
                 Dim pauseBetween As Integer
                 Dim idlePause As Integer
-                If pesado Then
+                If gentleProfile Then
                     batchSize = If(pcLibre, 15, 4)
                     pauseBetween = If(pcLibre, 1200, 6000)
                     idlePause = If(pcLibre, 40, 250)
@@ -283,10 +283,10 @@ Public NotInheritable Class BackgroundScanner
             Dim fi As New FileInfo(f)
             If Not fi.Exists Then Return
             ' A path is scanned again only when its last-write time differs from the one recorded.
-            Dim sig = fi.LastWriteTimeUtc
+            Dim lastWrite = fi.LastWriteTimeUtc
             Dim prev As Date
-            If _seen.TryGetValue(f, prev) AndAlso prev = sig Then Return
-            _seen(f) = sig
+            If _seen.TryGetValue(f, prev) AndAlso prev = lastWrite Then Return
+            _seen(f) = lastWrite
             ' Past 50,000 entries the whole map is dropped. After that, files are scanned again
             ' instead of the map growing further.
             If _seen.Count > 50000 Then _seen.Clear()
@@ -347,12 +347,12 @@ Public NotInheritable Class BackgroundScanner
                     If IO.File.Exists(dir) Then result.Add(dir) : Continue While
                     ' Subfolders are pushed before files are read, so the walk is depth-first and
                     ' the folder's children stay on the stack even if the batch fills.
-                    For Each sub_ In IO.Directory.EnumerateDirectories(dir)
+                    For Each subDir In IO.Directory.EnumerateDirectories(dir)
                         Try
                             ' Reparse points such as junctions and symbolic links are not
                             ' followed, which avoids loops and double visits.
-                            If (IO.File.GetAttributes(sub_) And IO.FileAttributes.ReparsePoint) = 0 Then
-                                _crawl.Push(sub_)
+                            If (IO.File.GetAttributes(subDir) And IO.FileAttributes.ReparsePoint) = 0 Then
+                                _crawl.Push(subDir)
                             End If
                         Catch
                         End Try

@@ -76,12 +76,12 @@ Public NotInheritable Class ClamAvReader
             Dim lower = name.ToLowerInvariant()
             ' Caps reads at the entry size, so the buffered StreamReader cannot consume the next
             ' header.
-            Dim sub_ = New SubStream(s, sz)
+            Dim entryData = New SubStream(s, sz)
             ' Type '0' or NUL is a regular file. Other entry types are only skipped.
             If typ = "0"c OrElse typ = ChrW(0) Then
                 If lower.EndsWith(".hdb") OrElse lower.EndsWith(".hsb") Then
-                    ' leaveOpen keeps sub_ usable for the Drain below.
-                    Using rd = New StreamReader(sub_, Encoding.UTF8, False, 1 << 16, True)
+                    ' leaveOpen keeps entryData usable for the Drain below.
+                    Using rd = New StreamReader(entryData, Encoding.UTF8, False, 1 << 16, True)
                         Dim line = rd.ReadLine()
                         Do While line IsNot Nothing
                             ' Lines are hash:size:name, and only fields 0 and 2 are used. Lines
@@ -103,7 +103,7 @@ Public NotInheritable Class ClamAvReader
                 End If
             End If
             ' Consumes any data the entry did not read, so padding and the next header line up.
-            sub_.Drain()
+            entryData.Drain()
             ' sz = 700 gives pad 324. sz = 1024 gives 0.
             Dim pad = CInt((512 - sz Mod 512) Mod 512)
             If pad > 0 Then ReadExact(s, New Byte(pad - 1) {}, pad)

@@ -1,4 +1,4 @@
 Partial Class PasswordForm
-    Private ReadOnly _txt As TextBox
-    Private ReadOnly _txt2 As TextBox
+    Private ReadOnly _txtPassword As TextBox
+    Private ReadOnly _txtRepeat As TextBox
 End Class

@@ -26,14 +26,14 @@ Public Class PasswordForm
 
         Controls.Add(New Label() With {.Text = prompt, .AutoSize = False, .Size = New Size(380, 36), .Location = New Point(20, 16), .ForeColor = Theme.TextDark})
         Controls.Add(New Label() With {.Text = "Contraseña:", .AutoSize = True, .Location = New Point(20, 58)})
-        _txt = New TextBox() With {.Location = New Point(130, 55), .Size = New Size(260, 24), .UseSystemPasswordChar = True}
-        Controls.Add(_txt)
+        _txtPassword = New TextBox() With {.Location = New Point(130, 55), .Size = New Size(260, 24), .UseSystemPasswordChar = True}
+        Controls.Add(_txtPassword)
 
         Dim y As Integer = 90
         If setMode Then
             Controls.Add(New Label() With {.Text = "Repetir:", .AutoSize = True, .Location = New Point(20, 90)})
-            _txt2 = New TextBox() With {.Location = New Point(130, 87), .Size = New Size(260, 24), .UseSystemPasswordChar = True}
-            Controls.Add(_txt2)
+            _txtRepeat = New TextBox() With {.Location = New Point(130, 87), .Size = New Size(260, 24), .UseSystemPasswordChar = True}
+            Controls.Add(_txtRepeat)
             Controls.Add(New Label() With {.Text = "Dejá ambos campos vacíos para quitar la contraseña.", .AutoSize = True, .Location = New Point(20, 116), .ForeColor = Theme.TextMuted, .Font = New Font("Segoe UI", 8.0F)})
             y = 150
         End If
@@ -52,16 +52,16 @@ Public Class PasswordForm
         If _setMode Then
             ' Only equality is checked. Two empty fields pass, and ChangePassword passes the
             ' empty string on, which this form treats as removing the password.
-            If _txt.Text <> _txt2.Text Then
+            If _txtPassword.Text <> _txtRepeat.Text Then
                 MessageBox.Show(Me, "Las contraseñas no coinciden.", "Ixdario", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 DialogResult = DialogResult.None
             End If
         Else
             ' A wrong password keeps the dialog open with the text selected for retyping.
             ' Attempts are unlimited until Cancel.
-            If Not PasswordManager.Verify(_txt.Text) Then
+            If Not PasswordManager.Verify(_txtPassword.Text) Then
                 MessageBox.Show(Me, "Contraseña incorrecta.", "Ixdario", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                _txt.SelectAll()
+                _txtPassword.SelectAll()
                 DialogResult = DialogResult.None
             End If
         End If
@@ -86,8 +86,8 @@ Public Class PasswordForm
             If f.ShowDialog(owner) = DialogResult.OK Then
                 ' The text is read after ShowDialog returns but before Using disposes the
                 ' form.
-                PasswordManager.SetPassword(f._txt.Text)
-                MessageBox.Show(owner, If(String.IsNullOrEmpty(f._txt.Text), "Contraseña quitada.", "Contraseña guardada."),
+                PasswordManager.SetPassword(f._txtPassword.Text)
+                MessageBox.Show(owner, If(String.IsNullOrEmpty(f._txtPassword.Text), "Contraseña quitada.", "Contraseña guardada."),
                                 "Ixdario", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
         End Using

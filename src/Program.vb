@@ -118,7 +118,7 @@ Public Module Program
             ' Fuerza la creación del HANDLE de la ventana aquí, con la UI todavía
             ' normal, para que más tarde BeginInvoke desde los hilos de fondo
             ' funcione correctamente.
-            Dim _handle As IntPtr = MainWindow.Handle
+            Dim handle As IntPtr = MainWindow.Handle
 
             SystemMonitor.Sample()
             If cfg.RealTimeProtection Then

@@ -33,7 +33,7 @@ Public NotInheritable Class SignatureDatabase
     Private Sub New()
     End Sub
 
-    Private Shared Function P(name As String) As String
+    Private Shared Function SignaturePath(name As String) As String
         Return Path.Combine(AppPaths.SignaturesDir, name)
     End Function
 
@@ -43,7 +43,7 @@ Public NotInheritable Class SignatureDatabase
     ''' </summary>
     Public Shared ReadOnly Property CustomFile As String
         Get
-            Return P("custom.txt")
+            Return SignaturePath("custom.txt")
         End Get
     End Property
 
@@ -53,7 +53,7 @@ Public NotInheritable Class SignatureDatabase
     ''' </summary>
     Private Shared ReadOnly Property CacheDir As String
         Get
-            Dim d = P("cache")
+            Dim d = SignaturePath("cache")
             Directory.CreateDirectory(d)
             Return d
         End Get
@@ -95,9 +95,9 @@ Public NotInheritable Class SignatureDatabase
             ' any Open fails, the error is only logged, and tables opened before it stay in
             ' use.
             CloseTables()
-            _md5 = HashTableFile.Open(P("md5.db"))
-            _sha = HashTableFile.Open(P("sha256.db"))
-            _names = NameTable.Open(P("names.dat"), P("names.idx"))
+            _md5 = HashTableFile.Open(SignaturePath("md5.db"))
+            _sha = HashTableFile.Open(SignaturePath("sha256.db"))
+            _names = NameTable.Open(SignaturePath("names.dat"), SignaturePath("names.idx"))
         Catch ex As Exception
             Logger.Write("Error abriendo la base de firmas: " & ex.Message)
         Finally
@@ -144,7 +144,7 @@ Public NotInheritable Class SignatureDatabase
     Public Shared Function UpdateFromInternet(progress As Action(Of String), Optional forceRebuild As Boolean = False) As Boolean
         Dim s = Settings.Current
         ' A missing table file forces a rebuild even when no source reports anything new.
-        Dim rebuild = forceRebuild OrElse Not File.Exists(P("md5.db")) OrElse Not File.Exists(P("sha256.db"))
+        Dim rebuild = forceRebuild OrElse Not File.Exists(SignaturePath("md5.db")) OrElse Not File.Exists(SignaturePath("sha256.db"))
         Dim anyData = False
 
         ' Each source returns Nothing when it is unavailable, True when it brought new data
@@ -157,11 +157,11 @@ Public NotInheritable Class SignatureDatabase
             Dim cl = UpdateClamAv(progress)
             If cl.HasValue Then anyData = True : rebuild = rebuild Or cl.Value
         End If
-        Dim ex = UpdateExtraSources(progress)
-        If ex.HasValue Then anyData = True : rebuild = rebuild Or ex.Value
+        Dim extra = UpdateExtraSources(progress)
+        If extra.HasValue Then anyData = True : rebuild = rebuild Or extra.Value
 
         ' La lista personal (custom.txt) cambia sin que descarguemos nada.
-        If File.GetLastWriteTimeUtc(CustomFile) > File.GetLastWriteTimeUtc(P("md5.db")) Then rebuild = True
+        If File.GetLastWriteTimeUtc(CustomFile) > File.GetLastWriteTimeUtc(SignaturePath("md5.db")) Then rebuild = True
 
         If rebuild Then
             SignatureDatabase.Rebuild(progress)
@@ -253,9 +253,9 @@ Public NotInheritable Class SignatureDatabase
         ' For each of main and daily, a .cld file is preferred over a .cvd, and a base with
         ' neither is left out. The list therefore holds zero to two paths. The local folder
         ' replaces the own cache only when it is set and exists.
-        For Each ext As String In {"main", "daily"}
-            Dim cld As String = Path.Combine(folder, ext & ".cld")
-            Dim cvd As String = Path.Combine(folder, ext & ".cvd")
+        For Each baseName As String In {"main", "daily"}
+            Dim cld As String = Path.Combine(folder, baseName & ".cld")
+            Dim cvd As String = Path.Combine(folder, baseName & ".cvd")
             If File.Exists(cld) Then
                 files.Add(cld)
             ElseIf File.Exists(cvd) Then
@@ -283,10 +283,10 @@ Public NotInheritable Class SignatureDatabase
             Dim files As List(Of String) = ClamAvFiles()
             If files.Count = 0 Then Return Nothing
             ' Hay datos nuevos si algún archivo es más reciente que la base actual.
-            Dim clamLastWrite As Date = If(File.Exists(P("md5.db")), File.GetLastWriteTimeUtc(P("md5.db")), Date.MinValue)
+            Dim dbLastWrite As Date = If(File.Exists(SignaturePath("md5.db")), File.GetLastWriteTimeUtc(SignaturePath("md5.db")), Date.MinValue)
             ' Both sides are UTC write times. Without a built md5.db, every file counts as
             ' new.
-            Return files.Any(Function(f) File.GetLastWriteTimeUtc(f) > clamLastWrite)
+            Return files.Any(Function(f) File.GetLastWriteTimeUtc(f) > dbLastWrite)
         End If
 
         If Not s.ClamAvDirectDownload Then Return Nothing
@@ -461,7 +461,7 @@ Public NotInheritable Class SignatureDatabase
     Private Shared Sub Rebuild(progress As Action(Of String))
         ' A build folder left by an interrupted run is removed so its files never mix into the
         ' new tables.
-        Dim buildDir As String = P("build")
+        Dim buildDir As String = SignaturePath("build")
         If Directory.Exists(buildDir) Then Directory.Delete(buildDir, True)
         Directory.CreateDirectory(buildDir)
 
@@ -480,7 +480,7 @@ Public NotInheritable Class SignatureDatabase
                       End If
                   End Sub
 
-        Dim md5Count As Long, count32 As Long
+        Dim md5Count As Long, sha256Count As Long
         Using names As New NameWriter(Path.Combine(buildDir, "names.dat"), Path.Combine(buildDir, "names.idx"))
             ' These three must be the first names added, in this order, because ID_VIRUSSHARE,
             ' ID_CUSTOM and ID_EXTRA are fixed to positions 0, 1 and 2.
@@ -561,7 +561,7 @@ Public NotInheritable Class SignatureDatabase
         If progress IsNot Nothing Then progress.Invoke("Ordenando y guardando la base (puede tardar varios minutos)...")
         ' The values returned here are reported below as the MD5 and SHA256 counts.
         md5Count = b16.Finish(Path.Combine(buildDir, "md5.db"))
-        count32 = b32.Finish(Path.Combine(buildDir, "sha256.db"))
+        sha256Count = b32.Finish(Path.Combine(buildDir, "sha256.db"))
 
         ' The four files are swapped while the write lock is held, so no Lookup or Count runs
         ' during the swap. The tables are closed first because their files are deleted and
@@ -572,7 +572,7 @@ Public NotInheritable Class SignatureDatabase
             ' names.dat and names.idx move together with the tables, since the ids stored in
             ' the tables point into this name table.
             For Each f In {"md5.db", "sha256.db", "names.dat", "names.idx"}
-                Dim target As String = P(f)
+                Dim target As String = SignaturePath(f)
                 If File.Exists(target) Then File.Delete(target)
                 File.Move(Path.Combine(buildDir, f), target)
             Next
@@ -586,8 +586,8 @@ Public NotInheritable Class SignatureDatabase
         ' A failure to delete the emptied build folder is ignored, since the next rebuild
         ' removes it anyway.
         Try : Directory.Delete(buildDir, True) : Catch : End Try
-        Logger.Write(String.Format("Base reconstruida: {0:N0} MD5 + {1:N0} SHA256", md5Count, count32))
-        If progress IsNot Nothing Then progress.Invoke(String.Format("Base actualizada: {0:N0} firmas", md5Count + count32))
+        Logger.Write(String.Format("Base reconstruida: {0:N0} MD5 + {1:N0} SHA256", md5Count, sha256Count))
+        If progress IsNot Nothing Then progress.Invoke(String.Format("Base actualizada: {0:N0} firmas", md5Count + sha256Count))
     End Sub
 
     ' --- Utilidades -------------------------------------------------------------
