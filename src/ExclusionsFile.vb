@@ -48,9 +48,9 @@ Public Module ExclusionsFile
         For Each entry In list
             ' Coincidencia exacta del archivo o de una carpeta superior
             If filePath.Equals(entry, StringComparison.OrdinalIgnoreCase) Then Return True
-            ' The trailing backslash makes "C:\Temp" cover "C:\Temp\a.exe" but not
+            ' The trailing separator makes "C:\Temp" cover "C:\Temp\a.exe" but not
             ' "C:\Temp2\a.exe"; exact file entries are matched just above.
-            Dim dir = entry.TrimEnd("\"c) & "\"
+            Dim dir = entry.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             If filePath.StartsWith(dir, StringComparison.OrdinalIgnoreCase) Then Return True
         Next
         Return False

@@ -164,9 +164,9 @@ Public Class Settings
         For Each ex In ExcludedPaths
             If String.IsNullOrWhiteSpace(ex) Then Continue For
             If filePath.Equals(ex, StringComparison.OrdinalIgnoreCase) Then Return True
-            ' The trailing backslash keeps "C:\Tools" from matching "C:\ToolsX\a.exe" while still
+            ' The trailing separator keeps "C:\Tools" from matching "C:\ToolsX\a.exe" while still
             ' matching "C:\Tools\a.exe".
-            Dim dir = ex.TrimEnd("\"c) & "\"
+            Dim dir = ex.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             If filePath.StartsWith(dir, StringComparison.OrdinalIgnoreCase) Then Return True
         Next
         Return False

@@ -34,10 +34,15 @@ Public Class ScannerTests
         Dim a = WriteFile(_work, "a.pdf.exe", "uno"), b = WriteFile(_work, "b.pdf.exe", "dos")
         Settings.Current.ExcludedPaths.Add(a)
         Settings.Current.ExcludedHashes.Add(Sha256Of(_listed).ToUpperInvariant())
-        File.AppendAllText(ExclusionsFile.FilePath, b & vbCrLf)
+        ' A folder entry covers the files inside it, not those of a sibling whose name starts the same.
+        Dim folder = Directory.CreateDirectory(Path.Combine(_work, "excluida")).FullName
+        Directory.CreateDirectory(folder & "2")
+        File.AppendAllText(ExclusionsFile.FilePath, b & vbCrLf & folder & vbCrLf)
         Assert.Null(s.ScanFile(a))
         Assert.Null(s.ScanFile(_listed))
         Assert.Null(s.ScanFile(b))
+        Assert.Null(s.ScanFile(WriteFile(folder, "d.pdf.exe", "cuatro")))
+        Assert.NotNull(s.ScanFile(WriteFile(folder & "2", "d.pdf.exe", "cuatro")))
         Assert.NotNull(s.ScanFile(WriteFile(_work, "c.pdf.exe", "tres")))
     End Sub
 
